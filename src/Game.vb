@@ -3300,6 +3300,93 @@ TTX:
         line.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Traces the shot that TiroGiocatore would make now through the game's own physics, with
+    ''' PreTiro set, and then puts every ball back as it was. The first pass finds the first ball
+    ''' the cue ball touches (ballst(1), 0 for none), which ChangeVelocities needs to take the cut
+    ''' angle CollAng2 in the second pass. Each pass records, in screen pixels, where the cue ball
+    ''' and ballst(1) start, turn and stop.
+    ''' </summary>
+    Private Sub MakePreTiro()
+        Dim Salva(26) As ObjectB
+        Dim Lato, opp, Lati, Pwd, Vx0, Vy0, Vx1, Vy1, InMotion As Single
+        b.CopyTo(Salva, 0)
+        PreTiro = True
+        ballst(1) = 0
+
+        For Pass As Integer = 0 To 1
+            ResetTocchi()
+            CollAng = 0
+
+            Lato = XPt - b(0).x
+            opp = YPt - b(0).y
+            Lati = Math.Sqrt(Lato ^ 2 + opp ^ 2)
+            If Lati <> 0 Then
+                Pwd = PowerShotGiocatore(TurnoGiocatore) / KPowShot
+                b(0).Vx = Pwd * Lato / Lati
+                b(0).Vy = Pwd * opp / Lati
+            End If
+
+            Dim PtsB As New List(Of SlimDX.Vector2)
+            Dim Pts1 As New List(Of SlimDX.Vector2)
+            AddPuntoPreTiro(PtsB, 0)
+            AddPuntoPreTiro(Pts1, ballst(1))
+
+            Do
+                Vx0 = b(0).Vx : Vy0 = b(0).Vy
+                Vx1 = b(ballst(1)).Vx : Vy1 = b(ballst(1)).Vy
+
+                InMotion = MoveBalls()
+
+                If Svolta(Vx0, Vy0, b(0)) Then AddPuntoPreTiro(PtsB, 0)
+                If Svolta(Vx1, Vy1, b(ballst(1))) Then AddPuntoPreTiro(Pts1, ballst(1))
+            Loop While InMotion > 0
+
+            DrawLinesB = PtsB.ToArray()
+            DrawLines1 = Pts1.ToArray()
+
+            If Pass = 0 Then
+                ' Tocco1 is 100 for a cushion first; then Tocco2 is the first ball, or 255.
+                ballst(1) = b(0).Tocco1
+                If ballst(1) = 100 Then ballst(1) = b(0).Tocco2
+                If ballst(1) > 100 Then ballst(1) = 0
+            End If
+
+            Salva.CopyTo(b, 0)
+        Next
+
+        If ballst(1) = 0 Then ReDim DrawLines1(0)
+
+        PreTiro = False
+        TargetBall()
+
+    End Sub
+
+    Private Sub AddPuntoPreTiro(ByVal Pts As List(Of SlimDX.Vector2), ByVal i As Integer)
+        Pts.Add(New SlimDX.Vector2(GetCoordX(b(i).x), GetCoordY(b(i).y)))
+    End Sub
+
+    ''' <summary>
+    ''' True when ball P, which moved at (Vx, Vy) before the last step, has stopped or turned.
+    ''' </summary>
+    Private Function Svolta(ByVal Vx As Single, ByVal Vy As Single, ByVal P As ObjectB) As Boolean
+        If Vx = 0 And Vy = 0 Then Return False
+        Return Vx * P.Vx + Vy * P.Vy <= 0 Or Math.Abs(Vx * P.Vy - Vy * P.Vx) > 0.001 * (Vx * Vx + Vy * Vy)
+    End Function
+
+    ''' <summary>
+    ''' Draws the line of aim, from the cue ball to the aim point, over the frame.
+    ''' </summary>
+    Private Sub ShotLine()
+        Dim line As New SlimDX.Direct3D9.Line(Device)
+        line.Width = 2
+
+        line.Draw(New SlimDX.Vector2() {New SlimDX.Vector2(GetCoordX(b(0).x), GetCoordY(b(0).y)),
+                                        New SlimDX.Vector2(GetCoordX(XPt), GetCoordY(YPt))}, b(0).Colore)
+
+        line.Dispose()
+    End Sub
+
 
     ''' <summary>
     ''' Nine-ball diamond, with ball 1 at the apex (-61, 0) and the cue ball at (61, 0). Rows are 5
