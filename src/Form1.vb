@@ -1,12 +1,10 @@
 ''' <summary>
-''' The game's window. Loading it sets everything up in the order the setup routines need and
-''' then runs the game loop, which never returns.
+''' The game's window. Once it is shown, it sets everything up in the order the setup routines
+''' need and then runs the game loop, which never returns.
 ''' </summary>
 Public Class Form1
 
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
-        Me.Show()
-
+    Private Sub Form1_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
         SetStart()
         SetScreen(1024, 768, Me.Handle)
         SetChrs()

@@ -770,8 +770,9 @@ Module Initial
 
          If NewValue Then
 
-            ' Counts consecutive reads with the key held, and restarts at 0 on release.
-            KeyboardStateCnt(I) = KeyboardStateCnt(I) + 1S
+            ' Counts consecutive reads with the key held, stopping at Short.MaxValue (the T hold
+            ' reads the keyboard many times a frame), and restarts at 0 on release.
+            If KeyboardStateCnt(I) < Short.MaxValue Then KeyboardStateCnt(I) += 1S
 
             If KeyboardStateCnt(I) > 60 Then
 
@@ -864,7 +865,8 @@ Module Initial
       Dim graphic As Graphics = Graphics.FromImage(bitmapProva)
       ' Copies the top-left 1024x768 of the screen. It overwrites the same file each time.
       graphic.CopyFromScreen(New Point(0, 0), New Point(0, 0), New Size(1024, 768))
-      bitmapProva.Save(Perc3 & "Biliardo.png", System.Drawing.Imaging.ImageFormat.Png)
+      ' The native encoder takes the path as it is, so its separators must be the system's.
+      bitmapProva.Save(Perc3.Replace("\"c, IO.Path.DirectorySeparatorChar) & "Biliardo.png", System.Drawing.Imaging.ImageFormat.Png)
 
       ' creo un thumbnail
       Dim stream As New System.IO.MemoryStream()
