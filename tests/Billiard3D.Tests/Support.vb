@@ -42,6 +42,9 @@ Friend Module Support
         SetScreen(1024, 768, IntPtr.Zero)
         SetChrs()
         SetDevice()
+        ' As StartGame leaves them.
+        SetV("PowerShotGiocatore", New Long() {80, 80})
+        SetV("DrawTabON", True)
         Ready = True
     End Sub
 
