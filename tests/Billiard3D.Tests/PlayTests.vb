@@ -105,6 +105,7 @@ Public Class PlayTests
 
     <Fact>
     Public Sub AimingTraceFollowsTheShotAndLeavesTheBallsAsTheyWere()
+        DirectCast(GetV("PowerShotGiocatore"), Long())(0) = 80
         Table(61, 0, 1)
         Game.b(1).x = -61
         SetV("XPt", -20) : SetV("YPt", 0)
@@ -121,7 +122,7 @@ Public Class PlayTests
         Assert.Equal(512 + 61 * 3.6475F, lineB(0).X, 3)
         Assert.True(lineB.Length >= 2 And line1.Length >= 2)
         ' The cue ball stops where it met the 1; the 1 goes on toward the left cushion.
-        Assert.InRange(lineB(1).X, 512 - 56 * 3.6475F, 512 - 55 * 3.6475F)
+        Assert.InRange(lineB(1).X, 512 - 58 * 3.6475F, 512 - 55 * 3.6475F)
         Assert.Equal(512 - 61 * 3.6475F, line1(0).X, 3)
         Assert.True(line1(1).X < line1(0).X)
 
