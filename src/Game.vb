@@ -3304,8 +3304,8 @@ TTX:
     ''' Traces the shot that TiroGiocatore would make now through the game's own physics, with
     ''' PreTiro set, and then puts every ball back as it was. The first pass finds the first ball
     ''' the cue ball touches (ballst(1), 0 for none), which ChangeVelocities needs to take the cut
-    ''' angle CollAng2 in the second pass. Each pass records, in screen pixels, where the cue ball
-    ''' and ballst(1) start, turn and stop.
+    ''' angle CollAng2 in the second pass, which records in screen pixels where the cue ball and
+    ''' ballst(1) start, turn and stop.
     ''' </summary>
     Private Sub MakePreTiro()
         Dim Salva(26) As ObjectB
@@ -3340,7 +3340,8 @@ TTX:
 
                 If Svolta(Vx0, Vy0, b(0)) Then AddPuntoPreTiro(PtsB, 0)
                 If Svolta(Vx1, Vy1, b(ballst(1))) Then AddPuntoPreTiro(Pts1, ballst(1))
-            Loop While InMotion > 0
+                ' The first pass ends once the cue ball has touched a ball.
+            Loop While InMotion > 0 And (Pass = 1 Or b(0).Tocco1 = 255 Or (b(0).Tocco1 = 100 And b(0).Tocco2 = 255))
 
             DrawLinesB = PtsB.ToArray()
             DrawLines1 = Pts1.ToArray()

@@ -75,6 +75,7 @@ Friend Module Support
     ''' </summary>
     Function Text(ByVal lines As IEnumerable(Of String), ByVal size As Integer, ByVal y As Integer,
                   Optional ByVal x0 As Integer = 0, Optional ByVal x1 As Integer = 1024) As String
+        Prepare()
         Dim w As Byte() = DirectCast(GetV("ChrW"), Byte())
         Dim h As Byte() = DirectCast(GetV("ChrH"), Byte())
         Dim glyphs = From l In lines Let f = l.Split(" "c)
