@@ -89,12 +89,14 @@ Friend Class GameProcess
     End Sub
 
     Public Sub Key(ByVal keys As String)
-        ' With no window manager, the window gets the keys only while it has the focus.
+        ' With no window manager, the window gets the keys only while it has the focus, and Mono
+        ' takes it only when it comes from elsewhere than the root window: from PointerRoot (1).
+        Xdo("windowfocus 1")
         Xdo(String.Format("search --name ^Billiard3D$ windowfocus --sync keydown {0} sleep 0.25 keyup {0} sleep 0.2", keys))
     End Sub
 
     Private Shared Sub Xdo(ByVal args As String)
-        Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False}).WaitForExit()
+        Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardError = True}).WaitForExit()
     End Sub
 
     Public Function Ended(ByVal seconds As Integer) As Boolean
