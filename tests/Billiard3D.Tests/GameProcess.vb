@@ -14,8 +14,12 @@ Friend Class GameProcess
     Private Read As Long
     Private Rest As String
     Private ReadOnly Pending As New List(Of String)
+    Private ReadOnly Errors As New Text.StringBuilder()
 
     Public Sub New()
+        ' Keeps this process connected to the X display, so that the server does not reset (and
+        ' refuse connections for a while) each time the program ends.
+        Windows.Forms.Application.DoEvents()
         Dim from As String = AppDomain.CurrentDomain.BaseDirectory
         Directory.CreateDirectory(Path.Combine(Folder, "ScreenShot"))
         For Each f As String In {"Billiard3D.exe", "SlimDX.dll", "SharpDX.dll", "SharpDX.Mathematics.dll"}
@@ -35,10 +39,12 @@ Friend Class GameProcess
     Public Function Start() As String()
         File.Delete(TraceFile)
         Read = 0 : Rest = "" : Frames = 0 : Pending.Clear()
-        Dim si As New ProcessStartInfo("mono", "Billiard3D.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False}
+        Dim si As New ProcessStartInfo("mono", "Billiard3D.exe") With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardError = True}
         si.EnvironmentVariables("MONO_IOMAP") = "all"
         si.EnvironmentVariables("SLIMDX_TRACE") = TraceFile
         Proc = Process.Start(si)
+        AddHandler Proc.ErrorDataReceived, Sub(o, e) Errors.AppendLine(e.Data)
+        Proc.BeginErrorReadLine()
         Return WaitFrame(Function(f) True, 60)
     End Function
 
@@ -69,7 +75,7 @@ Friend Class GameProcess
             For Each f As String() In NewFrames()
                 If test(f) Then Return f
             Next
-            Assert.False(Proc.HasExited, "The program ended.")
+            Assert.False(Proc.HasExited, "The program ended. " & Errors.ToString() & If(Proc.HasExited, Proc.ExitCode.ToString(), ""))
             Assert.True(Date.Now < deadline, "No such frame came.")
             Threading.Thread.Sleep(50)
         Loop
@@ -92,7 +98,10 @@ Friend Class GameProcess
         ' With no window manager, the window gets the keys only while it has the focus, and Mono
         ' takes it only when it comes from elsewhere than the root window: from PointerRoot (1).
         Xdo("windowfocus 1")
-        Xdo(String.Format("search --name ^Billiard3D$ windowfocus --sync keydown {0} sleep 0.25 keyup {0} sleep 0.2", keys))
+        Xdo("search --name ^Billiard3D$ windowfocus --sync")
+        ' Apart from the search, so that the keys go through XTEST and are let go even when the
+        ' window is gone by then.
+        Xdo(String.Format("sleep 0.2 keydown {0} sleep 0.25 keyup {0} sleep 0.2", keys))
     End Sub
 
     Private Shared Sub Xdo(ByVal args As String)

@@ -172,14 +172,18 @@ Public Class ProgramTests
             game.Start()
             game.Key("F12")
             Dim shot As String = IO.Path.Combine(game.Folder, "ScreenShot", "Biliardo.png")
+            Dim size As Drawing.Size
             For i As Integer = 1 To 50
-                If IO.File.Exists(shot) Then Exit For
                 Threading.Thread.Sleep(100)
+                Try
+                    Using img As New Drawing.Bitmap(shot)
+                        size = img.Size
+                    End Using
+                    Exit For
+                Catch ex As ArgumentException
+                End Try
             Next
-            Threading.Thread.Sleep(300)
-            Using img As New Drawing.Bitmap(shot)
-                Assert.Equal(New Drawing.Size(1024, 768), img.Size)
-            End Using
+            Assert.Equal(New Drawing.Size(1024, 768), size)
         End Using
     End Sub
 
