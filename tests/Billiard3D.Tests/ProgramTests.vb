@@ -157,8 +157,13 @@ Public Class ProgramTests
             game.Click(512, 230)
             game.WaitFrame(Function(f) Balls(f).Length > 0)
             game.Key("t")
-            ' The line of aim, from the cue ball to the aim point 200 units away.
-            Dim held As String() = game.WaitFrame(Function(f) f.Any(Function(l) l.StartsWith("line FFFAFAFA 734.4975,296 ")))
+            ' The line of aim, from the cue ball to the aim point 200 units (729.5 pixels) away.
+            game.WaitFrame(Function(f) f.Any(Function(l)
+                                                 Dim p As String() = l.Split(" "c)
+                                                 If p.Length <> 4 OrElse p(2) <> "734.4975,296" Then Return False
+                                                 Dim xy As String() = p(3).Split(","c)
+                                                 Return Math.Abs(Math.Sqrt((Val(xy(0)) - 734.4975) ^ 2 + (Val(xy(1)) - 296) ^ 2) - 729.5) < 0.5
+                                             End Function))
             Dim n As Integer = game.Frames
             Assert.Equal(n, game.FramesAfter(1))
             game.Key("t")
