@@ -3304,12 +3304,13 @@ TTX:
     ''' Traces the shot that TiroGiocatore would make now through the game's own physics, with
     ''' PreTiro set, and then puts every ball back as it was. The first pass finds the first ball
     ''' the cue ball touches (ballst(1), 0 for none), which ChangeVelocities needs to take the cut
-    ''' angle CollAng2 in the second pass, which records in screen pixels where the cue ball and
-    ''' ballst(1) start, turn and stop.
+    ''' angle CollAng2 in the second pass. That pass records, in screen pixels, where the cue ball
+    ''' and ballst(1) start, turn and stop.
     ''' </summary>
     Private Sub MakePreTiro()
         Dim Salva(26) As ObjectB
         Dim Lato, opp, Lati, Pwd, Vx0, Vy0, Vx1, Vy1, InMotion As Single
+
         b.CopyTo(Salva, 0)
         PreTiro = True
         ballst(1) = 0

@@ -19,6 +19,15 @@ Public Class ProgramTests
     End Function
 
     ''' <summary>
+    ''' Starts the program and, from the menu, a match; returns its first frame.
+    ''' </summary>
+    Private Shared Function StartMatch(ByVal game As GameProcess) As String()
+        game.Start()
+        game.Click(512, 230)
+        Return game.WaitFrame(Function(f) Balls(f).Length > 0)
+    End Function
+
+    ''' <summary>
     ''' Waits for the balls to stop after a shot: the stick gone and two frames alike.
     ''' </summary>
     Private Shared Function AtRest(ByVal game As GameProcess) As String()
@@ -92,8 +101,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub HumanAimsSetsThePowerAndShoots()
         Using game As New GameProcess()
-            game.Start()
-            game.Click(512, 230)
+            StartMatch(game)
             game.Click(1000, 200)
             Dim aim As String = game.WaitFrame(Function(f) f.Any(Function(l) l.StartsWith("line FFFAFAFA"))).First(Function(l) l.StartsWith("line"))
             game.Key("ctrl+Left")
@@ -132,8 +140,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub ThreeFoulsLoseAndTheShootInputReturnsToTheMenu()
         Using game As New GameProcess()
-            game.Start()
-            game.Click(512, 230)
+            StartMatch(game)
             game.Click(1000, 296)
             For shot As Integer = 0 To 4
                 Dim player As Integer = shot Mod 2
@@ -153,9 +160,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub TShowsTheShotLineAndHoldsTheFrameUntilTAgain()
         Using game As New GameProcess()
-            game.Start()
-            game.Click(512, 230)
-            game.WaitFrame(Function(f) Balls(f).Length > 0)
+            StartMatch(game)
             game.Key("t")
             ' The line of aim, from the cue ball to the aim point 200 units (729.5 pixels) away.
             game.WaitFrame(Function(f) f.Any(Function(l)
@@ -195,9 +200,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub EscapeEndsTheProgramAtOnce()
         Using game As New GameProcess()
-            game.Start()
-            game.Click(512, 230)
-            game.WaitFrame(Function(f) Balls(f).Length > 0)
+            StartMatch(game)
             game.Key("Escape")
             Assert.True(game.Ended(5))
         End Using
