@@ -2618,7 +2618,7 @@ Persa:
     ''' The first press after placing the cue ball only confirms the spot; the next press shoots.
     ''' </summary>
     Private Sub TiroGiocatore()
-        Dim Lati, Lato, opp, vx11, vy11, Pwd As Single
+        Dim vx11, vy11, Pwd As Single
 
         If PosCueBall Then
             PosCueBall = False
@@ -2626,6 +2626,20 @@ Persa:
         End If
 
         ResetTocchi()
+
+        VelTiroGiocatore(vx11, vy11, Pwd)
+
+        MakeShoot(vx11, vy11, Pwd)
+
+
+    End Sub
+
+    ''' <summary>
+    ''' The cue ball's starting velocity for the shot of the player on turn, which MakePreTiro
+    ''' traces too.
+    ''' </summary>
+    Private Sub VelTiroGiocatore(ByRef vx11 As Single, ByRef vy11 As Single, ByRef Pwd As Single)
+        Dim Lati, Lato, opp As Single
 
         Lato = XPt - b(0).x
         opp = YPt - b(0).y
@@ -2642,9 +2656,6 @@ Persa:
             vx11 = 0
             vy11 = 0
         End If
-
-        MakeShoot(vx11, vy11, Pwd)
-
 
     End Sub
 
@@ -3309,7 +3320,7 @@ TTX:
     ''' </summary>
     Private Sub MakePreTiro()
         Dim Salva(26) As ObjectB
-        Dim Lato, opp, Lati, Pwd, Vx0, Vy0, Vx1, Vy1, InMotion As Single
+        Dim Pwd, Vx0, Vy0, Vx1, Vy1, InMotion As Single
 
         b.CopyTo(Salva, 0)
         PreTiro = True
@@ -3318,15 +3329,7 @@ TTX:
         For Pass As Integer = 0 To 1
             ResetTocchi()
             CollAng = 0
-
-            Lato = XPt - b(0).x
-            opp = YPt - b(0).y
-            Lati = Math.Sqrt(Lato ^ 2 + opp ^ 2)
-            If Lati <> 0 Then
-                Pwd = PowerShotGiocatore(TurnoGiocatore) / KPowShot
-                b(0).Vx = Pwd * Lato / Lati
-                b(0).Vy = Pwd * opp / Lati
-            End If
+            VelTiroGiocatore(b(0).Vx, b(0).Vy, Pwd)
 
             Dim PtsB As New List(Of SlimDX.Vector2)
             Dim Pts1 As New List(Of SlimDX.Vector2)
