@@ -841,8 +841,8 @@ Partial Module Game
             Dim ris As SlimDX.Result = Device.Present()
 
             ' Lost device: wait, pumping messages, until it can be reset. On DeviceNotReset,
-            ' recreate the device, rebuild its state with SetDevice and reacquire input, retrying
-            ' until creation succeeds.
+            ' release the old device, create a new one, rebuild its state with SetDevice and
+            ' reacquire input, retrying until creation succeeds.
             If ris = SlimDX.Direct3D9.ResultCode.DeviceLost Then
 
                 IsPause = True
@@ -858,6 +858,7 @@ Partial Module Game
 
                 If mess = SlimDX.Direct3D9.ResultCode.DeviceNotReset Then
 
+                    Device.Dispose()
                     While True
                         Try
                             Device = New SlimDX.Direct3D9.Device(direct3D, 0, SlimDX.Direct3D9.DeviceType.Hardware, Form1.Handle, SlimDX.Direct3D9.CreateFlags.MixedVertexProcessing, presentParams)
@@ -1148,7 +1149,7 @@ Partial Module Game
         Forcee = Mu * P.Mass * Math.Abs(Gravity)
 
         If P.Vx = 0 Then
-            Fangle = 0
+            Fangle = Math.PI / 2
         Else
 
             Fangle = Math.Atan(P.Vy / P.Vx)
@@ -1216,6 +1217,8 @@ Partial Module Game
         If bx - ax <> 0 Then
             rot = Math.Atan((by - ay) / (bx - ax))
             'rot is the rotation that needs to be applied to the balls (ie the collision axis)
+        Else
+            rot = Math.PI / 2
         End If
 
         'COLLAX  CALCOLO ANGOLO COLLIMAZIONE----------
@@ -4175,6 +4178,7 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
         Ki = 1
         Wi = img.Width
         Hi = img.Height
+        img.Dispose()
         If Wi > 564 Or Hi > 564 Then
             If Wi > Hi Then
                 Ki = 564 / Wi
@@ -4194,9 +4198,13 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
 
         Try
             ' SpriteI is the fitted preview, and SpriteO keeps full size for the crop. A load
-            ' failure leaves the previous textures in place.
+            ' failure leaves the previous textures in place; else they are released.
+            Dim oldI As SlimDX.Direct3D9.Texture = SpriteI
+            Dim oldO As SlimDX.Direct3D9.Texture = SpriteO
             SpriteI = SlimDX.Direct3D9.Texture.FromFile(Device, nFile, Xi, Yi, 1, SlimDX.Direct3D9.Usage.None, SlimDX.Direct3D9.Format.Unknown, SlimDX.Direct3D9.Pool.Default, SlimDX.Direct3D9.Filter.Linear, SlimDX.Direct3D9.Filter.Linear, Drawing.Color.FromArgb(0, 0, 0, 0).ToArgb)
             SpriteO = SlimDX.Direct3D9.Texture.FromFile(Device, nFile, Wi, Hi, 1, SlimDX.Direct3D9.Usage.None, SlimDX.Direct3D9.Format.Unknown, SlimDX.Direct3D9.Pool.Default, SlimDX.Direct3D9.Filter.Linear, SlimDX.Direct3D9.Filter.Linear, Drawing.Color.FromArgb(0, 0, 0, 0).ToArgb)
+            If oldI IsNot Nothing Then oldI.Dispose()
+            If oldO IsNot Nothing Then oldO.Dispose()
         Catch ex As Exception
         End Try
     End Sub
@@ -4321,16 +4329,20 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
             _image.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
             ms.Seek(0, System.IO.SeekOrigin.Begin)
 
+            Dim oldP As SlimDX.Direct3D9.Texture = SpriteProva
             SpriteProva = SlimDX.Direct3D9.Texture.FromStream(Device, ms, 200, 200, 1, SlimDX.Direct3D9.Usage.None, SlimDX.Direct3D9.Format.Unknown, SlimDX.Direct3D9.Pool.Default, SlimDX.Direct3D9.Filter.Linear, SlimDX.Direct3D9.Filter.Linear,
                                                              System.Drawing.Color.FromArgb(0, 0, 0, 0).ToArgb())
 
             Errm = ms.Length.ToString()
-
+            If oldP IsNot Nothing Then oldP.Dispose()
 
 
         Catch ex As Exception
             Errm = ms.Length.ToString()
         End Try
+        _graphics.Dispose()
+        _image.Dispose()
+        ms.Dispose()
 
     End Sub
     Private PercComplete As String

@@ -74,6 +74,7 @@ Public Class GraphClass
                 ChrH = DirectCast(bf.Deserialize(fs), Byte())
                 LrgC = DirectCast(bf.Deserialize(fs), Byte(,))
             Catch ex As Exception
+                Debug.Print(ex.Message)
             Finally
                 fs.Close()
             End Try
@@ -260,7 +261,7 @@ Public Class GraphClass
             Else
                 Do
                     rig = rig & r(a) & " "
-                    If Me.GetLenght(rig & " " & r(a + 1), s) > w Then
+                    If Me.GetLenght(rig & r(a + 1), s) > w Then
                         tr(trm) = rig.TrimEnd(" ").TrimStart(" ")
                         trm = trm + 1
                         nr = nr + ChrH(s)
@@ -283,7 +284,7 @@ Public Class GraphClass
             End If
         Catch ex As Exception
             Debug.Print(ex.Message)
-            End
+            Exit Sub
         End Try
         ' Centres the block vertically. For example h = 40 with two 16-pixel lines gives nr = 32
         ' and y1 = y + 4.

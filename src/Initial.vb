@@ -225,6 +225,8 @@ Module Initial
       backB = Device.GetBackBuffer(0, 0)
       Game.SpriteCursor = Texture.FromFile(Device, Perc1 & "cursore.png", 32, 42, 1, Usage.None, Format.Unknown, Pool.Default, Filter.Linear, Filter.Linear, Color.FromArgb(255, 0, 0, 0).ToArgb)
 
+      s0.Dispose()
+      s2.Dispose()
       s0 = New Sprite(Device)
       s2 = New Sprite(Device)
       testo = creaFont(New Drawing.Font("Arial", 14, Drawing.FontStyle.Bold))
@@ -478,7 +480,7 @@ Module Initial
             FS.Seek(0, System.IO.SeekOrigin.Begin)
 
             ' The reads must follow the same order and types in which chrs.dat was written. If
-            ' a read fails, the error is swallowed, and the arrays not yet read keep their
+            ' a read fails, the error is reported, and the arrays not yet read keep their
             ' earlier contents.
             Xbmp = CType(formatter.Deserialize(FS), Short())
             Ybmp = CType(formatter.Deserialize(FS), Short())
@@ -488,6 +490,7 @@ Module Initial
             LrgC = CType(formatter.Deserialize(FS), Byte(,))
 
          Catch ex As Exception
+            Debug.Print(ex.Message)
          Finally
             FS.Close()
          End Try
@@ -884,9 +887,16 @@ Module Initial
          ' end of the stream.
          stream.Seek(0, IO.SeekOrigin.Begin)
          ' creo la texture partendo dallo stream
+         Dim oldThumb As Texture = Game.SpriteProva
          Game.SpriteProva = Texture.FromStream(Device, stream, 256, 192, 1, 0, Format.Unknown, Pool.Default, Filter.Linear, Filter.Linear, Color.FromArgb(0, 0, 0, 0).ToArgb)
+         If oldThumb IsNot Nothing Then oldThumb.Dispose()
       Catch
       End Try
+      thumbGraphics.Dispose()
+      thumbBitmap.Dispose()
+      graphic.Dispose()
+      bitmapProva.Dispose()
+      stream.Dispose()
    End Sub
 
 

@@ -212,10 +212,15 @@ Namespace SlimDX.Direct3D9
     End Class
 
     Public Class BaseTexture
+        Implements IDisposable
+
         ''' <summary>
         ''' The file the texture was loaded from, "-" for one made otherwise.
         ''' </summary>
         Friend FileName As String = "-"
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class Texture

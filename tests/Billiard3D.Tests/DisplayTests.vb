@@ -63,7 +63,9 @@ Public Class DisplayTests
         Dim gc As New GraphClass(s0, New SlimDX.Direct3D9.Texture(2) {}, DirectCast(GetV("SpriteText"), SlimDX.Direct3D9.Texture()))
         gc.SetChrs(Perc2 & "chrs.dat")
         gc.CreaObj(5, "OK", 2, 100, 100, 200, 40, Color.White, Color.Red, Color.Gray)
-        gc.CreaObj(3, "uno due tre", 1, 400, 100, 90, 60, Color.White, Color.Red, Color.Gray)
+        gc.CreaObj(3, "uno due tre", 1, 400, 100, 80, 60, Color.White, Color.Red, Color.Gray)
+        ' A size the font tables lack: its caption is left out, and the program goes on.
+        gc.CreaObj(3, "OK", 6, 700, 100, 90, 60, Color.White, Color.Red, Color.Gray)
         Dim onId, clickId As Short
         Dim down() As Boolean = {True, False, False}
         Dim up() As Boolean = {False, False, False}

@@ -58,6 +58,13 @@ Public Class PlayTests
         Assert.InRange(frames, 260, 275)
         Assert.InRange(Game.b(0).x, 75.0F, 82.0F)
         Assert.Equal(0.0F, Game.b(0).Vx)
+        ' Along y alone, friction works against the motion and pushes it nowhere sideways.
+        Table(0, -25)
+        Game.b(0).Vy = 0.3
+        Do While MoveBalls() > 0
+        Loop
+        Assert.InRange(Game.b(0).y, 20.0F, 26.0F)
+        Assert.InRange(Game.b(0).x, -0.001F, 0.001F)
     End Sub
 
     <Fact>
@@ -101,6 +108,14 @@ Public Class PlayTests
         Assert.InRange(Game.b(1).Vx, 1.18F, 1.2F)
         Assert.Equal(1, Game.b(0).Tocco1)
         Assert.Equal(0, Game.b(1).Tocco1)
+        ' Centres on the same x: the line of centres is the y axis.
+        Table(10, 0, 1)
+        Game.b(1).x = 10
+        Game.b(1).y = 5.7
+        Game.b(0).Vy = 1.2
+        MoveBalls()
+        Assert.InRange(Game.b(0).Vy, -0.01F, 0.01F)
+        Assert.InRange(Game.b(1).Vy, 1.18F, 1.2F)
     End Sub
 
     <Fact>
