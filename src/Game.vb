@@ -334,7 +334,7 @@ Partial Module Game
         Counter2 -= 8
 
         If Counter2 < -2000 Then
-            If KeyboardStateNow(126) Or Counter2 < -5000 Then
+            If KeyboardStateNow(SlimDX.DirectInput.Key.Space) Or Counter2 < -5000 Then
                 TypeScreen = 1
                 VisualizzaCursore()
             End If
@@ -675,7 +675,7 @@ Partial Module Game
                 Case 2 'Options
                     SetOptions()
                 Case 3 'Game
-                    If t = 0 AndAlso KeyboardStateNow(29) Then
+                    If t = 0 AndAlso KeyboardStateNow(SlimDX.DirectInput.Key.T) Then
                         IsShotLine = True
                     End If
             End Select
@@ -683,7 +683,7 @@ Partial Module Game
 
 
             If False Then
-                If KeyboardStateOld(28) Then
+                If KeyboardStateOld(SlimDX.DirectInput.Key.S) Then
 
                     lookAt = SlimDX.Matrix.LookAtLH(
                      New SlimDX.Vector3(180, 100, 0),
@@ -695,7 +695,7 @@ Partial Module Game
                     xC = 10
                 End If
 
-                If KeyboardStateNow(31) Then
+                If KeyboardStateNow(SlimDX.DirectInput.Key.V) Then
 
                     lookAt = SlimDX.Matrix.LookAtLH(
                          New SlimDX.Vector3(0, 390, 0),
@@ -705,7 +705,7 @@ Partial Module Game
 
                 End If
 
-                If KeyboardStateOld(12) Then
+                If KeyboardStateOld(SlimDX.DirectInput.Key.C) Then
 
                     lookAt = SlimDX.Matrix.LookAtLH(
                          New SlimDX.Vector3(b(0).x, 10, b(0).y),
@@ -716,11 +716,11 @@ Partial Module Game
                 End If
             End If
 
-            If KeyboardStateNow(53) Then
+            If KeyboardStateNow(SlimDX.DirectInput.Key.Escape) Then
                 End
             End If
 
-            If KeyboardStateNow(65) Then IsSaveScreenShot = True
+            If KeyboardStateNow(SlimDX.DirectInput.Key.F12) Then IsSaveScreenShot = True
 
             If TypeScreen = 3 Then
                 ' A negative stick offset means the stick animation has ended; only then do aiming
@@ -738,7 +738,7 @@ Partial Module Game
 
                     ' Once a winner is set, the shoot input returns to the title screen.
                     If GiocatoreWinner < 255 Then
-                        If KeyboardStateNow(126) Or BMouseN(1) Then
+                        If KeyboardStateNow(SlimDX.DirectInput.Key.Space) Or BMouseN(1) Then
                             TypeScreen = 0
                         End If
                     End If
@@ -749,7 +749,7 @@ Partial Module Game
                     If InMotion = 0 And GiocatoreWinner = 255 Then
                         If t = 0 Then
                             'PROVA PER EULERO
-                            If KeyboardStateNow(126) Or BMouseN(1) Then
+                            If KeyboardStateNow(SlimDX.DirectInput.Key.Space) Or BMouseN(1) Then
                                 TiroGiocatore()
                             End If
                         End If
@@ -884,7 +884,7 @@ Partial Module Game
             End If
 
             ' Pads the frame to xC milliseconds while keeping Windows messages flowing. With a
-            ' shot line shown, it then waits until key 29 reads as down.
+            ' shot line shown, it then waits until T reads as down.
             While True
                 Application.DoEvents()
                 Try
@@ -899,7 +899,7 @@ Partial Module Game
                 While True
                     Application.DoEvents()
                     ReadKeyboard()
-                    If Not KeyboardStateNow(29) Then Continue While
+                    If Not KeyboardStateNow(SlimDX.DirectInput.Key.T) Then Continue While
                     IsShotLine = False
                     Exit While
                 End While
@@ -919,10 +919,10 @@ Partial Module Game
 
 
     ''' <summary>
-    ''' Aiming for a human player. The direction keys turn the aim by VelMov radians per frame,
-    ''' 0.0001 or 0.01 with the fast key held. With key 78 held, the same keys change power by 1 or
-    ''' 100 per frame, kept within 5 to 100. During cue-ball placement they move the ball one unit
-    ''' per frame instead.
+    ''' Aiming for a human player. The arrow keys turn the aim by VelMov radians per frame, 0.0001
+    ''' or 0.01 with Left Control held. With Left Shift held, the same keys change power by 1 or 100
+    ''' per frame, kept within 5 to 100. During cue-ball placement they move the ball one unit per
+    ''' frame instead.
     ''' </summary>
     Private Sub MovePuntatore()
 
@@ -932,20 +932,20 @@ Partial Module Game
 
         Dim Mvx, Mvy As Short
 
-        If KeyboardStateOld(75) Then
+        If KeyboardStateOld(SlimDX.DirectInput.Key.LeftControl) Then
             VelMov = 0.01
         End If
 
         If Not PosCueBall Then
-            If KeyboardStateOld(78) Then
+            If KeyboardStateOld(SlimDX.DirectInput.Key.LeftShift) Then
                 mO = PowerShotGiocatore(TurnoGiocatore)
 
-                If KeyboardStateOld(76) Then
+                If KeyboardStateOld(SlimDX.DirectInput.Key.LeftArrow) Then
                     mO -= VelMov * 10000
                     IsPreDir = False
                 End If
 
-                If KeyboardStateOld(118) Then
+                If KeyboardStateOld(SlimDX.DirectInput.Key.RightArrow) Then
                     mO += VelMov * 10000
                     IsPreDir = False
                 End If
@@ -957,12 +957,12 @@ Partial Module Game
                 PowerShotGiocatore(TurnoGiocatore) = mO
 
             Else
-                If KeyboardStateOld(76) Then
+                If KeyboardStateOld(SlimDX.DirectInput.Key.LeftArrow) Then
                     APt += VelMov
                     IsPreDir = False
                 End If
 
-                If KeyboardStateOld(118) Then
+                If KeyboardStateOld(SlimDX.DirectInput.Key.RightArrow) Then
                     APt -= VelMov
                     IsPreDir = False
                 End If
@@ -975,11 +975,11 @@ Partial Module Game
         Else
 
 
-            If KeyboardStateOld(76) Then Mvx = -1
-            If KeyboardStateOld(118) Then Mvx = 1
+            If KeyboardStateOld(SlimDX.DirectInput.Key.LeftArrow) Then Mvx = -1
+            If KeyboardStateOld(SlimDX.DirectInput.Key.RightArrow) Then Mvx = 1
 
-            If KeyboardStateOld(132) Then Mvy = 1
-            If KeyboardStateOld(50) Then Mvy = -1
+            If KeyboardStateOld(SlimDX.DirectInput.Key.UpArrow) Then Mvy = 1
+            If KeyboardStateOld(SlimDX.DirectInput.Key.DownArrow) Then Mvy = -1
 
             b(0).x += Mvx
             b(0).y += Mvy
