@@ -229,10 +229,8 @@ Partial Module Game
         PartiteGiocatore(1) = 0
         NumeroGames = 0
         FinePartita = False
-        Dim Start As Integer = 0
 
         TurnoGiocatore = 0
-        TurnoGiocatore = Start
 
         PuntiGiocatore(0) = 0
         PuntiGiocatore(1) = 0
@@ -311,7 +309,7 @@ Partial Module Game
                     If TypePlayer(GiocatoreWinner) = 0 Then
                         Strn = NamesPlayer(GiocatoreWinner)
                     Else
-                        Strn = "CPU (Livello " & CInt(LivelloCPU(GiocatoreWinner)) & ")"
+                        Strn = "CPU (Livello " & LivelloCPU(GiocatoreWinner) & ")"
                     End If
                     ll = LenString(Strn, 5)
                     DrawString(Strn, 512 - ll / 2, 300, 5, Color.White)
@@ -651,7 +649,7 @@ Partial Module Game
             ms1 = sw.ElapsedMilliseconds()
             If (Environment.TickCount - Dd) >= 1000 Then
                 Dd = Environment.TickCount
-                fps = fps1 * 1
+                fps = fps1
                 fps1 = 0
             End If
             fps1 += 1
@@ -2703,7 +2701,7 @@ Persa:
         ' BInGioco records which balls are up before the trials, so "BInGioco And SvB InBuca > 0"
         ' means potted by the trial.
         For ii As Integer = 0 To 21
-            BInGioco(ii) = If(b(ii).InBuca = 0, True, False)
+            BInGioco(ii) = b(ii).InBuca = 0
         Next
 
         Imbucata = BiliaDaColpireGioc(TurnoGiocatore)
@@ -3696,7 +3694,7 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
             PutScaleSprite(TexBall(ballst(1)), CShort(yt + 144 - xx), 630, 85, 21, 172, 110, -1.0F, 1.0F, Drawing.Color.White)
             PutSprite(Sprites1, CShort(yt + 144 - 88 - xx), 630, 391, 149, 479, 238)
             PutOpacitySprite(Sprites1, CShort(yt + 144 - 88 + xd - xx), 630, 490, 149, 579, 238, 220)
-            DrawString(CStr(lb) & "%", CShort(yt + 10), 618, 2, Drawing.Color.Blue)
+            DrawString(lb & "%", CShort(yt + 10), 618, 2, Drawing.Color.Blue)
         End If
 
         PutSprite(Sprites1, x1, 614, 0, 94, 345, 125)
@@ -3713,9 +3711,9 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
         'Imbucate
         For PL As Short = 0 To 1
             If PL = 0 Then
-                ImbS = CShort(361)
+                ImbS = 361
             Else
-                ImbS = CShort(940)
+                ImbS = 940
 
             End If
 
@@ -3739,9 +3737,9 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
 
                 'Imbucate
                 If PL = 0 Then
-                    ImbS = CShort(57)
+                    ImbS = 57
                 Else
-                    ImbS = CShort(636)
+                    ImbS = 636
                 End If
 
                 For Ap As Short = 0 To 14
@@ -3766,9 +3764,9 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
         For PL As Short = 0 To 1
 
             If PL = 0 Then
-                ImbS = CShort(57)
+                ImbS = 57
             Else
-                ImbS = CShort(636)
+                ImbS = 636
             End If
 
             For Ap As Short = 0 To 6
@@ -3805,7 +3803,7 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
 
         LLF = CInt(PowerShotGiocatore(TurnoGiocatore))
 
-        DrawString(CStr(LLF) & "%", CShort(y1 + 281), 618, 2, Color.White)
+        DrawString(LLF & "%", CShort(y1 + 281), 618, 2, Color.White)
 
 
         If TurnoGiocatore = 0 Then
@@ -3817,7 +3815,7 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
         If TypePlayer(0) = 0 Then
             Strn = NamesPlayer(0)
         Else
-            Strn = "CPU (Livello " & CInt(LivelloCPU(0)) & ")"
+            Strn = "CPU (Livello " & LivelloCPU(0) & ")"
         End If
         DrawString(Strn, 62, 654, 2, Coly)
 
@@ -3830,57 +3828,55 @@ TTd:        p2 = CInt(Int(Rnd(1) * 15) + 1)
         If TypePlayer(1) = 0 Then
             Strn = NamesPlayer(1)
         Else
-            Strn = "CPU (Livello " & CInt(LivelloCPU(1)) & ")"
+            Strn = "CPU (Livello " & LivelloCPU(1) & ")"
         End If
         DrawString(Strn, 641, 654, 2, Coly)
 
-        Dim GO As Short = CShort(SelGame)
-
-        If GO = 0 Then
+        If SelGame = 0 Then
             Pp = 20 : Strn = "Falli" : DrawTX(Pp, Strn)
             Pp = 188 : Strn = "Partite" : DrawTX(Pp, Strn)
 
         End If
 
-        If GO = 1 Then
+        If SelGame = 1 Then
             Pp = 20 : Strn = "Punti" : DrawTX(Pp, Strn)
             Pp = 136 : Strn = "Falli" : DrawTX(Pp, Strn)
             Pp = 244 : Strn = "Partite" : DrawTX(Pp, Strn)
 
         End If
 
-        If GO = 2 Then
+        If SelGame = 2 Then
             Pp = 20 : Strn = "Partite" : DrawTX(Pp, Strn)
         End If
 
-        If GO = 3 Then
+        If SelGame = 3 Then
             Pp = 20 : Strn = "Punti" : DrawTX(Pp, Strn)
             Pp = 136 : Strn = "Break" : DrawTX(Pp, Strn)
             Pp = 250 : Strn = "Partite" : DrawTX(Pp, Strn)
         End If
 
-        If GO = 0 Then
+        If SelGame = 0 Then
             Pp = 154 : Np = 0 : DrawTN(Pp, Np, Strn)
             Pp = 322 : Np = 3 : DrawTN(Pp, Np, Strn)
         End If
 
-        If GO = 1 Then
+        If SelGame = 1 Then
             Pp = 90 : Np = 1 : DrawTN(Pp, Np, Strn)
             Pp = 212 : Np = 0 : DrawTN(Pp, Np, Strn)
             Pp = 322 : Np = 3 : DrawTN(Pp, Np, Strn)
         End If
 
-        If GO = 2 Then
+        If SelGame = 2 Then
             Pp = 322 : Np = 3 : DrawTN(Pp, Np, Strn)
         End If
 
-        If GO = 3 Then
+        If SelGame = 3 Then
             Pp = 90 : Np = 1 : DrawTN(Pp, Np, Strn)
             Pp = 207 : Np = 2 : DrawTN(Pp, Np, Strn)
             Pp = 322 : Np = 3 : DrawTN(Pp, Np, Strn)
         End If
 
-        If GO = 3 Then
+        If SelGame = 3 Then
 
             ImbStt(0) = 0
             ImbStt(1) = 0

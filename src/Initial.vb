@@ -242,7 +242,7 @@ Module Initial
       Device.Viewport = New Viewport(0, 0, 1024, 768, 0, 1000)
       ' 60° vertical field of view. VB's / divides in floating point, so 1024 / 768 gives
       ' 1.333, not 1. Near plane 5, far plane 1000.
-      Game.projection = Matrix.PerspectiveFovLH(CSng(PI / 3.0 / 1), 1024 / 768, 5.0F, 1000.0F)
+      Game.projection = Matrix.PerspectiveFovLH(CSng(PI / 3.0), 1024 / 768, 5.0F, 1000.0F)
       ' The eye sits 185 units up Y, directly above (0,0,-25), so the camera looks straight
       ' down. +Z is screen-up.
       Game.lookAt = Matrix.LookAtLH(New Vector3(0, 185, -25), New Vector3(0, 0, -25), New Vector3(0, 0, 1))
@@ -400,7 +400,7 @@ Module Initial
       If L > 0 And L1 > 0 Then
          s0.Transform = Matrix.Transformation2D(New Vector2(0, 0), 0, New Vector2(1, 1), New Vector2(24, 44), 0, New Vector2(x, y))
          ' The alpha byte a sets opacity. White RGB leaves the texture's colours unchanged.
-         s0.Draw(tx, New Drawing.Rectangle(xa, ya, L, L1), New Vector3(0, 0, 0), New Vector3(0, 0, 0), Color.FromArgb(CInt(a), 255, 255, 255))
+         s0.Draw(tx, New Drawing.Rectangle(xa, ya, L, L1), New Vector3(0, 0, 0), New Vector3(0, 0, 0), Color.FromArgb(a, 255, 255, 255))
       End If
 
    End Sub
@@ -436,10 +436,8 @@ Module Initial
          Game.b(id).Mass = Game.b(id).Radius
          Game.b(id).InBuca = 0
 
-         Dim Prova As Boolean = False
-         If id = 0 Then Prova = True
          ' Only ball 0 is marked as the white ball.
-         Game.b(id).IsWhite = Prova
+         Game.b(id).IsWhite = (id = 0)
       Next
       SetColorsN()
 
@@ -565,7 +563,7 @@ Module Initial
                      m &= S_2
                   End If
                   If S_1.Length = 2 And Left(S_1, 1) = "D" Then
-                     m &= CStr(S_1.Substring(1))
+                     m &= S_1.Substring(1)
                   End If
                   If S_1.Length = 10 And Left(S_1, 9) = "NumberPad" Then
                      m &= S_1.Substring(9)
@@ -742,13 +740,11 @@ Module Initial
 
    Public Sub ReadKeyboard()
       Dim NewValue As Boolean
-      Dim I, K_ As Integer
+      Dim I As Integer
 
       Dim KeyboardState As Boolean() = New Boolean(255) {}
       Dim sta As SlimDX.DirectInput.KeyboardState
 
-
-      K_ = 0
 
       sta = Tastiera.GetCurrentState
 
@@ -759,7 +755,6 @@ Module Initial
          Else
             KeyboardState(I) = False
          End If
-         K_ += 1
 
       Next
 
