@@ -53,7 +53,7 @@ Partial Module Game
     ''' Target code latched by MakeShoot from TargetBall; see TargetBall for its values.
     ''' </summary>
     Private BallsToTarg As Integer
-    Private t As Short
+    Private TypePlayerOnTurn As Short
 
     Private NMOn As Short
 
@@ -393,7 +393,7 @@ Partial Module Game
                     Select Case ct
                         Case 0
                             NuovaPartita()
-                            t = 0
+                            TypePlayerOnTurn = 0
                             TypeScreen = 3
                             VisualizzaCursore()
                         Case 1
@@ -658,8 +658,8 @@ Partial Module Game
 
             DrawSfondo()
 
-            ' t is the type of the player on turn: 0 for a person, 1 for the computer.
-            t = TypePlayer(TurnoGiocatore)
+            ' The type of the player on turn: 0 for a person, 1 for the computer.
+            TypePlayerOnTurn = TypePlayer(TurnoGiocatore)
 
 
             ReadKeyboard()
@@ -673,7 +673,7 @@ Partial Module Game
                 Case 2 'Options
                     SetOptions()
                 Case 3 'Game
-                    If t = 0 AndAlso KeyboardStateNow(SlimDX.DirectInput.Key.T) Then
+                    If TypePlayerOnTurn = 0 AndAlso KeyboardStateNow(SlimDX.DirectInput.Key.T) Then
                         IsShotLine = True
                     End If
             End Select
@@ -730,7 +730,7 @@ Partial Module Game
 
                 If IsDrawStecca Then
                 Else
-                    If t = 0 Then
+                    If TypePlayerOnTurn = 0 Then
                         MovePuntatore()
                     End If
 
@@ -745,7 +745,7 @@ Partial Module Game
 
                     ' Shots are taken only when every ball has stopped and no winner is set.
                     If InMotion = 0 And GiocatoreWinner = 255 Then
-                        If t = 0 Then
+                        If TypePlayerOnTurn = 0 Then
                             'PROVA PER EULERO
                             If KeyboardStateNow(SlimDX.DirectInput.Key.Space) Or BMouseN(1) Then
                                 TiroGiocatore()
@@ -753,7 +753,7 @@ Partial Module Game
                         End If
 
 
-                        If t = 1 Then
+                        If TypePlayerOnTurn = 1 Then
                             ' The CPU shot runs on a background worker; IsCpuThinking keeps it
                             ' from being started twice.
                             If Not IsCpuThinking Then
